@@ -9,8 +9,8 @@ Public Class RunPatchTests
 
     Public Sub New()
         Dim exeFolder = AppContext.BaseDirectory.Replace("tests/bin", "src/bin").Replace("net10.0", "net48")
-        For Each file In Directory.GetFiles(exeFolder)
-            IO.File.Copy(file, Path.Combine(Folder, Path.GetFileName(file)))
+        For Each name In Directory.GetFiles(exeFolder)
+            File.Copy(name, Path.Combine(Folder, Path.GetFileName(name)))
         Next
         MakeDatabase("RunPatch", True)
         MakeDatabase("Bare", False)
@@ -41,7 +41,7 @@ Public Class RunPatchTests
     Private Sub MakeDatabase(name As String, withSchema As Boolean)
         Using db As New SqliteConnection("Data Source=" & Path.Combine(Folder, name & ".db"))
             db.Open()
-            Dim sql = If(withSchema, IO.File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "schema.sql")) &
+            Dim sql = If(withSchema, File.ReadAllText(Path.Combine(AppContext.BaseDirectory, "schema.sql")) &
                          "insert into miscDict values ('cf_FTPAddress', 'ftp.old.example'), ('cf_User', 'kept');",
                          "create table other (a);")
             Using cmd As New SqliteCommand(sql, db)
@@ -60,7 +60,7 @@ Public Class RunPatchTests
     End Function
 
     Private Function Start(settings As String) As Process
-        IO.File.WriteAllText(Path.Combine(Folder, "connection.dat"), String.Format(settings, Port))
+        File.WriteAllText(Path.Combine(Folder, "connection.dat"), String.Format(settings, Port))
         Return Process.Start("mono", Path.Combine(Folder, "RunPatch.exe"))
     End Function
 
