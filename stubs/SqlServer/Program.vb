@@ -1,7 +1,8 @@
 ' Stand-in for Microsoft SQL Server, which no registry serves here. It speaks the part of TDS 7.4
 ' that Mono's SqlClient uses for RunPatch (pre-login with no encryption and no MARS, login, SQL
 ' batches) on the loopback address, and runs each batch for real on the SQLite file
-' <folder>/<database>.db. Start: dotnet run --project stubs/SqlServer -- <folder> [port, 1433]
+' <folder>/<database>.db, answering with the number of rows changed (no result sets).
+' Start: dotnet run --project stubs/SqlServer -- <folder> [port, 1433]
 Module Program
     Private Folder As String
 
@@ -95,40 +96,12 @@ Module Program
         Return db
     End Function
 
-    ' Runs the SQL after ALL_HEADERS; every column goes back as NVARCHAR.
+    ' Runs the SQL after ALL_HEADERS and answers with the number of rows it changed.
     Private Sub Batch(msg As Byte(), db As SqliteConnection, w As BinaryWriter)
         Dim skip = BitConverter.ToInt32(msg, 0)
-        Dim sql = Regex.Replace(Encoding.Unicode.GetString(msg, skip, msg.Length - skip),
-                                "(?is)^\s*select\s+top\s+(\d+)\s+(.*)$", "select $2 limit $1")
         Try
-            Using cmd As New SqliteCommand(sql, db), r = cmd.ExecuteReader()
-                Dim rows = 0L
-                If r.FieldCount > 0 Then
-                    w.Write(CByte(&H81))
-                    w.Write(CUShort(r.FieldCount))
-                    For i = 0 To r.FieldCount - 1
-                        w.Write(0)
-                        w.Write(CUShort(1))
-                        w.Write(CByte(&HE7))
-                        w.Write(CUShort(8000))
-                        w.Write(New Byte() {9, 4, &HD0, 0, &H34})
-                        Text(w, r.GetName(i), False)
-                    Next
-                    While r.Read()
-                        w.Write(CByte(&HD1))
-                        For i = 0 To r.FieldCount - 1
-                            If r.IsDBNull(i) Then
-                                w.Write(UShort.MaxValue)
-                            Else
-                                Dim value = Encoding.Unicode.GetBytes(r.GetString(i))
-                                w.Write(CUShort(value.Length))
-                                w.Write(value)
-                            End If
-                        Next
-                        rows += 1
-                    End While
-                End If
-                Done(w, &H10, If(r.FieldCount > 0, rows, r.RecordsAffected))
+            Using cmd As New SqliteCommand(Encoding.Unicode.GetString(msg, skip, msg.Length - skip), db)
+                Done(w, &H10, cmd.ExecuteNonQuery())
             End Using
         Catch ex As Exception
             ErrorToken(w, 50000, ex.Message)
