@@ -26,21 +26,23 @@ Module mdRun
         Dim printkey As String
         Dim cnSourceForString As SqlConnection = New SqlConnection(m_connectionString)
         Dim cmdSource As SqlCommand = New SqlCommand
-        cnSourceForString.Open()
+        Using cnSourceForString
+            cnSourceForString.Open()
 
-        'setup search here
-        cmdSource = New SqlCommand("select top 1 printkey FROM machine", cnSourceForString)
-        Dim drSource As SqlDataReader = cmdSource.ExecuteReader
-        If drSource.HasRows Then
-            drSource.Read()
-            printkey = IIf(IsDBNull(drSource("printkey")) = True, "", drSource("printkey"))
-        Else
-            printkey = ""
-        End If
-        GetSerialName = printkey
-        drSource.Close()
-        Console.WriteLine(printkey)
-        Return printkey
+            'setup search here
+            cmdSource = New SqlCommand("select top 1 printkey FROM machine", cnSourceForString)
+            Dim drSource As SqlDataReader = cmdSource.ExecuteReader
+            If drSource.HasRows Then
+                drSource.Read()
+                printkey = IIf(IsDBNull(drSource("printkey")) = True, "", drSource("printkey"))
+            Else
+                printkey = ""
+            End If
+            GetSerialName = printkey
+            drSource.Close()
+            Console.WriteLine(printkey)
+            Return printkey
+        End Using
 
     End Function
 
@@ -59,17 +61,19 @@ Module mdRun
 
             cn = New SqlConnection(m_connectionString)
 
-            cn.Open()
+            Using cn
+                cn.Open()
 
-            Dim returnedValue As Integer
+                Dim returnedValue As Integer
 
-            m_strSQL = "update [miscDict] set [keyvalue]='data.carfax.com' where [key]='cf_FTPAddress'"
-            Dim command As SqlCommand = New SqlCommand(m_strSQL, cn)
-            ' Holds the number of rows changed. It is 0 when no row has key cf_FTPAddress, since
-            ' the update adds no row and raises no error.
-            returnedValue = command.ExecuteNonQuery
+                m_strSQL = "update [miscDict] set [keyvalue]='data.carfax.com' where [key]='cf_FTPAddress'"
+                Dim command As SqlCommand = New SqlCommand(m_strSQL, cn)
+                ' Holds the number of rows changed. It is 0 when no row has key cf_FTPAddress, since
+                ' the update adds no row and raises no error.
+                returnedValue = command.ExecuteNonQuery
 
-            cn.Close()
+                cn.Close()
+            End Using
 
         Catch ex As Exception
             MsgBox("Error: " & ex.Message.ToString, MsgBoxStyle.Critical, "RunSQL patch failed!")
