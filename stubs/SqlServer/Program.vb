@@ -58,21 +58,16 @@ Module Program
         Return body.ToArray()
     End Function
 
-    ' Replies go out as tabular result packets of at most 4096 bytes.
+    ' A reply goes out as one tabular result packet; the few tokens sent here stay far below 4096 bytes.
     Private Sub Send(s As Stream, data As Byte())
-        Dim pos = 0
-        Do
-            Dim n = Math.Min(4088, data.Length - pos)
-            Dim packet(n + 7) As Byte
-            packet(0) = 4
-            packet(1) = If(pos + n = data.Length, 1, 0)
-            packet(2) = (n + 8) >> 8
-            packet(3) = (n + 8) And 255
-            packet(6) = (pos \ 4088 + 1) And 255
-            Array.Copy(data, pos, packet, 8, n)
-            s.Write(packet)
-            pos += n
-        Loop Until pos = data.Length
+        Dim packet(data.Length + 7) As Byte
+        packet(0) = 4
+        packet(1) = 1
+        packet(2) = (data.Length + 8) >> 8
+        packet(3) = (data.Length + 8) And 255
+        packet(6) = 1
+        data.CopyTo(packet, 8)
+        s.Write(packet)
     End Sub
 
     ' Opens <folder>/<database>.db, which must already exist, and acknowledges the login.
