@@ -25,7 +25,7 @@ Module mdRun
         m_connectionString = getConnectionString()
         Dim printkey As String
         Dim cnSourceForString As SqlConnection = New SqlConnection(m_connectionString)
-        Dim cmdSource As SqlCommand = New SqlCommand
+        Dim cmdSource As SqlCommand
         Using cnSourceForString
             cnSourceForString.Open()
 
@@ -34,11 +34,10 @@ Module mdRun
             Dim drSource As SqlDataReader = cmdSource.ExecuteReader
             If drSource.HasRows Then
                 drSource.Read()
-                printkey = IIf(IsDBNull(drSource("printkey")) = True, "", drSource("printkey"))
+                printkey = IIf(IsDBNull(drSource("printkey")), "", drSource("printkey"))
             Else
                 printkey = ""
             End If
-            GetSerialName = printkey
             drSource.Close()
             Console.WriteLine(printkey)
             Return printkey
@@ -59,8 +58,6 @@ Module mdRun
             Dim m_strSQL As String
             Dim cn As SqlConnection = New SqlConnection(m_connectionString)
 
-            cn = New SqlConnection(m_connectionString)
-
             Using cn
                 cn.Open()
 
@@ -76,7 +73,7 @@ Module mdRun
             End Using
 
         Catch ex As Exception
-            MsgBox("Error: " & ex.Message.ToString, MsgBoxStyle.Critical, "RunSQL patch failed!")
+            MsgBox("Error: " & ex.Message, MsgBoxStyle.Critical, "RunSQL patch failed!")
         End Try
 
 
