@@ -32,7 +32,7 @@ Module Connection
             Database = Mid(paramL(3), InStr(paramL(3), ":") + 1)
             ' Only the exact text "True" turns integrated security on. Anything else makes the
             ' string use the stored user and password.
-            IntegratedSecurity = CBool(IIf(Mid(paramL(4), InStr(paramL(4), ":") + 1) = "True", True, False))
+            IntegratedSecurity = Mid(paramL(4), InStr(paramL(4), ":") + 1) = "True"
             m_stationID = Mid(paramL(5), InStr(paramL(5), ":") + 1)
 
         Catch ex As Exception
@@ -44,55 +44,35 @@ Module Connection
 
         Dim myStr1 As String = "SERVER=" & ServerAddress & "; DATABASE=" & Database
         Dim myStr2 As String = "MultipleActiveResultSets=True;"
-        Dim intSecurity As Boolean = IntegratedSecurity
-
 
         ' With integrated security this gives "SERVER=s;
         ' DATABASE=d;Trusted_Connection=yes;MultipleActiveResultSets=True;". Otherwise User Id and
         ' Password take the place of Trusted_Connection.
-        Dim strString As String = myStr1 & IIf(intSecurity = True, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
-
-
-        Return strString
+        Return myStr1 & IIf(IntegratedSecurity, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
     End Function
 
     Public Function getConnectionStringSource() As String
 
         Dim myStr1 As String = "SERVER=" & ServerAddress & "; DATABASE=" & "suptable"
         Dim myStr2 As String = "MultipleActiveResultSets=True;"
-        Dim intSecurity As Boolean = IntegratedSecurity
 
-
-        Dim strString As String = myStr1 & IIf(intSecurity = True, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
-
-
-        Return strString
+        Return myStr1 & IIf(IntegratedSecurity, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
     End Function
 
     Public Function getDALLANORTempConnectionStringSource() As String
 
         Dim myStr1 As String = "SERVER=" & ServerAddress & "; DATABASE=" & "DALLANORTemp"
         Dim myStr2 As String = "MultipleActiveResultSets=True;"
-        Dim intSecurity As Boolean = IntegratedSecurity
 
-
-        Dim strString As String = myStr1 & IIf(intSecurity = True, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
-
-
-        Return strString
+        Return myStr1 & IIf(IntegratedSecurity, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
     End Function
 
     Public Function getConnectionStringSourceLANKARREF() As String
 
         Dim myStr1 As String = "SERVER=" & ServerAddress & "; DATABASE=" & "LANKARREF"
         Dim myStr2 As String = "MultipleActiveResultSets=True;"
-        Dim intSecurity As Boolean = IntegratedSecurity
 
-
-        Dim strString As String = myStr1 & IIf(intSecurity = True, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
-
-
-        Return strString
+        Return myStr1 & IIf(IntegratedSecurity, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
     End Function
 
 
@@ -100,13 +80,8 @@ Module Connection
 
         Dim myStr1 As String = "SERVER=" & ServerAddress & "; DATABASE=" & "master"
         Dim myStr2 As String = "MultipleActiveResultSets=True; Initial catalog=master; "
-        Dim intSecurity As Boolean = IntegratedSecurity
 
-
-        Dim strString As String = myStr1 & IIf(intSecurity = True, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
-
-
-        Return strString
+        Return myStr1 & IIf(IntegratedSecurity, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
     End Function
 
     Private Function getConnectionFileContents() As String
@@ -139,7 +114,7 @@ Module Connection
             UserID = Mid(paramL(1), InStr(paramL(1), ":") + 1)
             Password = Mid(paramL(2), InStr(paramL(2), ":") + 1)
             Database = Mid(paramL(3), InStr(paramL(3), ":") + 1)
-            IntegratedSecurity = CBool(IIf(Mid(paramL(4), InStr(paramL(4), ":") + 1) = "True", True, False))
+            IntegratedSecurity = Mid(paramL(4), InStr(paramL(4), ":") + 1) = "True"
             m_stationID = Mid(paramL(5), InStr(paramL(5), ":") + 1)
 
         Catch ex As Exception
@@ -153,13 +128,8 @@ Module Connection
 
         Dim myStr1 As String = "SERVER=" & ServerAddress & "; DATABASE=" & Database
         Dim myStr2 As String = "MultipleActiveResultSets=True;"
-        Dim intSecurity As Boolean = IntegratedSecurity
 
-
-        Dim strString As String = myStr1 & IIf(intSecurity = True, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
-
-
-        Return strString
+        Return myStr1 & IIf(IntegratedSecurity, ";Trusted_Connection=yes;", ";User Id=" & UserID & ";Password=" & Password & ";") & myStr2
     End Function
 
 
