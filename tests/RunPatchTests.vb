@@ -88,7 +88,7 @@ Public Class RunPatchTests
         Using run = Start(settings)
             Dim window = ""
             For tries = 1 To 150
-                window = Xdotool("search", "--name", "^RunSQL patch failed!$")
+                window = Xdotool("search", "--onlyvisible", "--name", "^RunSQL patch failed!$")
                 If window <> "" OrElse run.HasExited Then Exit For
                 Threading.Thread.Sleep(200)
             Next
